@@ -1019,7 +1019,7 @@ Public Class Validator
                 effDate = New DateTime(Now.Year, Now.Month, Now.Day)
             End If
 
-            WriteTrace("effDate", endDateX)
+            WriteTrace("effDate", effDate)
             If measurementPeriod >= effDate Then
                 If endDateX = "" Then
                     tmp = document
@@ -1073,7 +1073,7 @@ Public Class Validator
                 effDate = New DateTime(Now.Year, Now.Month, Now.Day)
             End If
 
-            WriteTrace("effDate", endDateX)
+            WriteTrace("effDate", effDate)
             If measurementPeriod >= effDate Then
                 If endDateX = "" Then
                     tmp = document
