@@ -22,7 +22,7 @@ Module Program
             If Not DateTime.TryParseExact(args(1), "dd/MM/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, period) Then
                 Throw New FormatException("Period " & args(1) & " is not in dd/MM/yyyy")
             End If
-            Dim sheet() As String = File.ReadAllLines(args(2))
+            Dim sheet As List(Of String()) = File.ReadAllLines(args(2)).Select(Function(line) line.Split(","c)).ToList()
             Dim evaluated As New Hashtable
             If args.Length > 3 Then
                 For Each line As String In File.ReadAllLines(args(3))
@@ -50,7 +50,7 @@ Module Program
             Dim startRow As Integer = CInt(t.Structure.RowStart)
             Dim endRow As Integer
             If t.Structure.RowEnd = "*" Then
-                endRow = sheet.Length
+                endRow = sheet.Count
             Else
                 endRow = CInt(t.Structure.RowEnd)
             End If
@@ -81,11 +81,11 @@ Module Program
     ''' <summary>
     ''' The text of the cell at a 1-based row and column, or "" outside the sheet.
     ''' </summary>
-    Private Function GetCell(ByVal sheet() As String, ByVal row As Integer, ByVal col As Integer) As String
-        If row < 1 Or row > sheet.Length Then
+    Private Function GetCell(ByVal sheet As List(Of String()), ByVal row As Integer, ByVal col As Integer) As String
+        If row < 1 Or row > sheet.Count Then
             Return ""
         End If
-        Dim cells() As String = sheet(row - 1).Split(","c)
+        Dim cells() As String = sheet(row - 1)
         If col < 1 Or col > cells.Length Then
             Return ""
         End If
