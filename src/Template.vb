@@ -31,31 +31,31 @@ Public Class TemplateStructure
     Public Property RowEnd() As String
     Public Property Items() As New List(Of StructureItem)
     ''' <summary>
-    ''' Items must hold at least one entry. On an empty list fooItem is Nothing, and each of these
+    ''' Items must hold at least one entry. On an empty list item is Nothing, and each of these
     ''' column getters throws. When entries share a ColumnNumber, the one listed first wins.
     ''' </summary>
     Public ReadOnly Property StartColumn() As String
         Get
-            Dim fooItem As StructureItem = Items.OrderBy(Function(x) x.ColumnNumber).FirstOrDefault()
-            Return fooItem.Column
+            Dim item As StructureItem = Items.OrderBy(Function(x) x.ColumnNumber).FirstOrDefault()
+            Return item.Column
         End Get
     End Property
     Public ReadOnly Property EndColumn() As String
         Get
-            Dim fooItem As StructureItem = Items.OrderByDescending(Function(x) x.ColumnNumber).FirstOrDefault()
-            Return fooItem.Column
+            Dim item As StructureItem = Items.OrderByDescending(Function(x) x.ColumnNumber).FirstOrDefault()
+            Return item.Column
         End Get
     End Property
     Public ReadOnly Property StartColumnNumber() As Integer
         Get
-            Dim fooItem As StructureItem = Items.OrderBy(Function(x) x.ColumnNumber).FirstOrDefault()
-            Return fooItem.ColumnNumber
+            Dim item As StructureItem = Items.OrderBy(Function(x) x.ColumnNumber).FirstOrDefault()
+            Return item.ColumnNumber
         End Get
     End Property
     Public ReadOnly Property EndColumnNumber() As Integer
         Get
-            Dim fooItem As StructureItem = Items.OrderByDescending(Function(x) x.ColumnNumber).FirstOrDefault()
-            Return fooItem.ColumnNumber
+            Dim item As StructureItem = Items.OrderByDescending(Function(x) x.ColumnNumber).FirstOrDefault()
+            Return item.ColumnNumber
         End Get
     End Property
     Public Property CellValidation() As New List(Of CellValidation)
