@@ -34,11 +34,10 @@ Public Class TemplateLoader
     Public Shared Function GetPath2() As String
         Dim thisExe As System.Reflection.Assembly
         thisExe = System.Reflection.Assembly.GetExecutingAssembly()
-        Dim path As String = thisExe.Location
         ' CodeBase is a URI, and LocalPath turns it into a file path; this can differ from
         ' Location under shadow copying.
         Dim dll As New Uri(thisExe.CodeBase)
-        Return System.IO.Path.GetDirectoryName(dll.LocalPath.ToString)
+        Return System.IO.Path.GetDirectoryName(dll.LocalPath)
     End Function
 
 End Class

@@ -153,10 +153,9 @@ Public Class Validator
     End Sub
 
     ''' <summary>
-    ''' The Integer column number arrives through a String parameter and is converted back when
-    ''' compared with ColumnNumber. A column with no structure item gets an empty item name.
+    ''' A column with no structure item gets an empty item name.
     ''' </summary>
-    Private Function GetItemNameByColumnNumber(ByVal colNumber As String) As String
+    Private Function GetItemNameByColumnNumber(ByVal colNumber As Integer) As String
         Dim item As StructureItem = (From i In _template.Structure.Items Where i.ColumnNumber = colNumber).FirstOrDefault
         If item IsNot Nothing Then
             Return item.Name
@@ -504,7 +503,7 @@ Public Class Validator
                 If rule.Scale <> "" Then
                     ' Scale is the length after the last ".", so "1.250" has scale 3 and trailing
                     ' zeros count. A value without "." always passes.
-                    If value.ToString.Contains("."c) Then
+                    If value.Contains("."c) Then
                         Dim arrStr() As String = Split(value, ".")
                         If arrStr IsNot Nothing AndAlso arrStr.Length > 0 Then
                             If Len(arrStr(arrStr.Length - 1)) > CDbl(rule.Scale) Then
