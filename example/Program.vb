@@ -68,10 +68,11 @@ Module Program
                 End If
             Next
 
-            For Each r As ValidationResult In v.ValidationErrorResult
+            Dim errors As List(Of ValidationResult) = v.ValidationErrorResult
+            For Each r As ValidationResult In errors
                 Console.WriteLine("row " & r.Row & " column " & r.Col & " " & r.ItemName & " " & r.RuleName & ": " & r.ErrorMessage)
             Next
-            Console.WriteLine(v.ValidationResult.Count & " results, " & v.ValidationErrorResult.Count & " errors")
+            Console.WriteLine(v.ValidationResult.Count & " results, " & errors.Count & " errors")
         Catch ex As Exception
             Console.WriteLine(ex.Message)
             Environment.ExitCode = 1
